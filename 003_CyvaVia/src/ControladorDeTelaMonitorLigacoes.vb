@@ -1,0 +1,8 @@
+''' <summary>
+''' Declares no members, so an instance carries no state or behaviour.
+''' </summary>
+Public Class ControladorDeTelaMonitorLigacoes
+
+
+
+End Class

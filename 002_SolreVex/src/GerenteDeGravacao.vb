@@ -1291,10 +1291,10 @@ Public Class GerenteDeGravacao
                 Exit Sub
             End If
             ' For a missed call, the written sample count is reset and the type is set to
-            ' LigacaoFeita before the file is closed.
+            ' ChamadaPerdida before the file is closed.
             If ehChamadaPerdida Then
                 _Ligacao.ResetQtdeSamplersEscritos()
-                _Ligacao.TipoLigacao = TipoDeLigacao.LigacaoFeita
+                _Ligacao.TipoLigacao = TipoDeLigacao.ChamadaPerdida
             End If
             _Ligacao.FinalizeArquivoWav(False, LigacaoRespeitouTempoMinimoDeLigacao(_Ligacao.DataDeInicioLigacao, ehChamadaPerdida), Nothing)
 

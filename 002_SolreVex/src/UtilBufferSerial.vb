@@ -216,7 +216,7 @@ Public Class UtilBufferSerial
                 Dim FskTotal10Digitos As String = FskTotal.Substring(x, 10)
                 ' When the number's third character is 9, 11 characters are taken without a
                 ' numeric check. Otherwise it takes 10, which must be numeric.
-                If v = 9 Then
+                If v = "9" Then
                     FskTotal10Digitos = FskTotal.Substring(x, 11)
                     Return FskTotal10Digitos
                 ElseIf IsNumeric(FskTotal10Digitos) = True Then

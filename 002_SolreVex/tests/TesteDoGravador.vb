@@ -48,7 +48,7 @@ Public MustInherit Class TesteDoGravador
     End Function
 
     ''' <summary>Waits up to Segundos for the condition, as the recorder's timers act on their own.</summary>
-    Protected Shared Function Aguarde(ByVal Condicao As Func(Of Boolean), ByVal Segundos As Integer) As Boolean
+    Friend Shared Function Aguarde(ByVal Condicao As Func(Of Boolean), ByVal Segundos As Integer) As Boolean
         Dim Limite As Date = Now.AddSeconds(Segundos)
         While Not Condicao() AndAlso Now < Limite
             Threading.Thread.Sleep(100)

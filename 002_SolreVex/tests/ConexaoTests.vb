@@ -1,0 +1,57 @@
+''' <summary>
+''' The connection job end to end: SolreVex, started from Module1.Main, against the USB recorder
+''' stand-in (stubs/gravador-usb, which needs root, socat and a private mount namespace).
+''' </summary>
+Public Class ConexaoTests
+
+    Private ReadOnly _Saida As New Text.StringBuilder
+
+    Private Function Saida() As String
+        SyncLock _Saida
+            Return _Saida.ToString()
+        End SyncLock
+    End Function
+
+    Private Shared Function Conexao(ByVal Dados As String) As ConexaoDeHardware
+        Environment.SetEnvironmentVariable("LANSARO_DADOS", Dados)
+        Return New ServicoDeConexaoDeHardware().ObtenhaConexoesDeHardware().SingleOrDefault()
+    End Function
+
+    <Fact>
+    Public Sub GravadorEhEncontradoNaPortaEDadoComoSemConexaoQuandoDeixaDeResponder()
+        Dim Dados As String = Path.Combine(Path.GetTempPath(), "lansaro_" & Guid.NewGuid().ToString("N"))
+        Dim Dispositivo As String = Dados & "_gravador"
+        Dim Raiz As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", ".."))
+        Dim Info As New ProcessStartInfo("bash") With {.RedirectStandardOutput = True, .RedirectStandardInput = True}
+        For Each Argumento In {Path.Combine(Raiz, "stubs", "gravador-usb", "iniciar.sh"), "dotnet", Path.Combine(AppContext.BaseDirectory, "SolreVex.dll")}
+            Info.ArgumentList.Add(Argumento)
+        Next
+        Info.Environment("LANSARO_DADOS") = Dados
+        Info.Environment("GRAVADOR_DIR") = Dispositivo
+        Using Programa As Process = Process.Start(Info)
+            AddHandler Programa.OutputDataReceived, Sub(s, e)
+                                                        SyncLock _Saida
+                                                            _Saida.AppendLine(e.Data)
+                                                        End SyncLock
+                                                    End Sub
+            Programa.BeginOutputReadLine()
+            Try
+                Assert.True(TesteDoGravador.Aguarde(Function() Saida().Contains("Serial do Gravador: GRV00001"), 90), Saida())
+                Assert.Contains("Gravador encontrado na porta /dev/ttyUSB9", Saida())
+                Assert.True(TesteDoGravador.Aguarde(Function() Conexao(Dados)?.EstaConectado, 5))
+                Assert.Contains(New ServicoDeOcorrencia().ObtenhaOcorrencias(), Function(o) o.Codigo = 2 AndAlso o.SerialDoHardware = "GRV00001")
+
+                File.AppendAllText(Path.Combine(Dispositivo, "comandos"), "mudo" & vbLf)
+                Assert.True(TesteDoGravador.Aguarde(Function() Saida().Contains("Gravador Sem Conexao porta /dev/ttyUSB9"), 15), Saida())
+                Assert.True(TesteDoGravador.Aguarde(Function() Not Conexao(Dados).EstaConectado, 5))
+
+                Dim Antes As Integer = Saida().Length
+                File.AppendAllText(Path.Combine(Dispositivo, "comandos"), "responde" & vbLf)
+                Assert.True(TesteDoGravador.Aguarde(Function() Saida().Substring(Antes).Contains("Gravador encontrado na porta /dev/ttyUSB9"), 15), Saida())
+            Finally
+                Programa.Kill(True)
+            End Try
+        End Using
+    End Sub
+
+End Class

@@ -28,7 +28,10 @@ Public Class ConexaoTests
         Next
         Info.Environment("LANSARO_DADOS") = Dados
         Info.Environment("GRAVADOR_DIR") = Dispositivo
-        Using Programa As Process = Process.Start(Info)
+        Environment.SetEnvironmentVariable("LANSARO_DADOS", Dados)
+        Dim Debug As String = Path.Combine(AppContext.BaseDirectory, "debug_monolinha\debug_monolinha.xml")
+        File.Delete(Debug)
+        Using Smtp As New ServidorSmtp(Dados), Programa As Process = Process.Start(Info)
             AddHandler Programa.OutputDataReceived, Sub(s, e)
                                                         SyncLock _Saida
                                                             _Saida.AppendLine(e.Data)
@@ -41,9 +44,15 @@ Public Class ConexaoTests
                 Assert.True(TesteDoGravador.Aguarde(Function() Conexao(Dados)?.EstaConectado, 5))
                 Assert.Contains(New ServicoDeOcorrencia().ObtenhaOcorrencias(), Function(o) o.Codigo = 2 AndAlso o.SerialDoHardware = "GRV00001")
 
+                ' A change of config_debug_monolinha.xml sends T; the device's answer goes into the debug record.
+                File.WriteAllText(UtilArquivoXml.ObtenhaCaminhoXml("config_debug_monolinha.xml"), "<Configuracao />")
+                Assert.True(TesteDoGravador.Aguarde(Function() File.Exists(Debug) AndAlso File.ReadAllText(Debug).Contains("<ConfigTensaoOk>true</ConfigTensaoOk>"), 10))
+
                 File.AppendAllText(Path.Combine(Dispositivo, "comandos"), "mudo" & vbLf)
                 Assert.True(TesteDoGravador.Aguarde(Function() Saida().Contains("Gravador Sem Conexao porta /dev/ttyUSB9"), 15), Saida())
                 Assert.True(TesteDoGravador.Aguarde(Function() Not Conexao(Dados).EstaConectado, 5))
+                Threading.Thread.Sleep(1000)
+                Assert.Contains("O gravador GRV00001 (GravadorMonoUsb) perdeu a conex", Smtp.Recebido())
 
                 Dim Antes As Integer = Saida().Length
                 File.AppendAllText(Path.Combine(Dispositivo, "comandos"), "responde" & vbLf)

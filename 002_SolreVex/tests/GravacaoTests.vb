@@ -120,7 +120,12 @@ Public Class ServidorSmtp
     ''' <summary>What the server printed of the messages it got, once it is stopped.</summary>
     Public Function Recebido() As String
         _Processo.Kill()
-        Return _Processo.StandardOutput.ReadToEnd()
+        Dim Texto As String = _Processo.StandardOutput.ReadToEnd()
+        ' A body with accents comes in base64: it is added decoded.
+        For Each Corpo As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Texto, "base64\n[^\n]*\n\n([^-]+)")
+            Texto &= Text.Encoding.UTF8.GetString(Convert.FromBase64String(Corpo.Groups(1).Value.Replace(vbLf, "")))
+        Next
+        Return Texto
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

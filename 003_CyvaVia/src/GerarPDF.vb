@@ -40,7 +40,7 @@ Public Class GerarPDF
     Private _EspessuraBordaInterna As Single = 0.05
     Private _CabecalhoPagina1Inserido As Boolean = False
 
-    Private _Fonte_Negrito As iTextSharp.text.Font = New iTextSharp.text.Font(iTextSharp.text.Font.FontFamily.HELVETICA, _
+    Private _Fonte_Negrito As iTextSharp.text.Font = New iTextSharp.text.Font(iTextSharp.text.Font.HELVETICA, _
                                                                               7, _
                                                                               iTextSharp.text.Font.BOLD, _
                                                                               iTextSharp.text.BaseColor.BLACK)
@@ -49,7 +49,7 @@ Public Class GerarPDF
     ''' Courier is monospaced, so times and numbers line up. Labels and column titles use the bold
     ''' Helvetica above.
     ''' </summary>
-    Private _Fonte_Normal As iTextSharp.text.Font = New iTextSharp.text.Font(iTextSharp.text.Font.FontFamily.COURIER, _
+    Private _Fonte_Normal As iTextSharp.text.Font = New iTextSharp.text.Font(iTextSharp.text.Font.COURIER, _
                                                                              7, _
                                                                              iTextSharp.text.Font.NORMAL, _
                                                                              iTextSharp.text.BaseColor.BLACK)

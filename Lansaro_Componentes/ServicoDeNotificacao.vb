@@ -13,6 +13,10 @@ Public Class ServicoDeNotificacao
         EnvieEmail("Perda de conexão com o gravador", "O gravador " & Serial & " (" & Produto.ToString() & ") perdeu a conexão em " & Now.ToString("dd/MM/yyyy HH:mm:ss") & ".")
     End Sub
 
+    Public Sub NotifiqueEspacoEmDiscoInsuficiente(ByVal Pasta As String, ByVal EspacoLivre As Long)
+        EnvieEmail("Espaço em disco insuficiente", "O disco das gravações (" & Pasta & ") tem apenas " & (EspacoLivre \ (1024 * 1024)) & " MB livres em " & Now.ToString("dd/MM/yyyy HH:mm:ss") & ".")
+    End Sub
+
     Private Sub EnvieEmail(ByVal Assunto As String, ByVal Corpo As String)
         Try
             Dim Config As ConfiguracaoEmail = UtilArquivoXml.ObtenhaObjetoDoXml(UtilArquivoXml.ObtenhaCaminhoXml("email.xml"), GetType(ConfiguracaoEmail))

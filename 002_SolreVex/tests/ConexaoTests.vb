@@ -12,9 +12,16 @@ Public Class ConexaoTests
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' The records are read by their path: this process's LANSARO_DADOS stays as it is, since the
+    ''' managers of other tests may still run timers with it.
+    ''' </summary>
+    Private Shared Function Lista(Of T)(ByVal Dados As String, ByVal Arquivo As String) As List(Of T)
+        Return If(CType(UtilArquivoXml.ObtenhaObjetoDoXml(Path.Combine(Dados, "xml", Arquivo), GetType(List(Of T))), List(Of T)), New List(Of T))
+    End Function
+
     Private Shared Function Conexao(ByVal Dados As String) As ConexaoDeHardware
-        Environment.SetEnvironmentVariable("LANSARO_DADOS", Dados)
-        Return New ServicoDeConexaoDeHardware().ObtenhaConexoesDeHardware().SingleOrDefault()
+        Return Lista(Of ConexaoDeHardware)(Dados, "conexoes_hardware.xml").SingleOrDefault()
     End Function
 
     <Fact>
@@ -28,7 +35,6 @@ Public Class ConexaoTests
         Next
         Info.Environment("LANSARO_DADOS") = Dados
         Info.Environment("GRAVADOR_DIR") = Dispositivo
-        Environment.SetEnvironmentVariable("LANSARO_DADOS", Dados)
         Dim Debug As String = Path.Combine(AppContext.BaseDirectory, "debug_monolinha\debug_monolinha.xml")
         File.Delete(Debug)
         Using Smtp As New ServidorSmtp(Dados), Programa As Process = Process.Start(Info)
@@ -42,10 +48,10 @@ Public Class ConexaoTests
                 Assert.True(TesteDoGravador.Aguarde(Function() Saida().Contains("Serial do Gravador: GRV00001"), 90), Saida())
                 Assert.Contains("Gravador encontrado na porta /dev/ttyUSB9", Saida())
                 Assert.True(TesteDoGravador.Aguarde(Function() Conexao(Dados)?.EstaConectado, 5))
-                Assert.Contains(New ServicoDeOcorrencia().ObtenhaOcorrencias(), Function(o) o.Codigo = 2 AndAlso o.SerialDoHardware = "GRV00001")
+                Assert.Contains(Lista(Of Ocorrencia)(Dados, "ocorrencias.xml"), Function(o) o.Codigo = 2 AndAlso o.SerialDoHardware = "GRV00001")
 
                 ' A change of config_debug_monolinha.xml sends T; the device's answer goes into the debug record.
-                File.WriteAllText(UtilArquivoXml.ObtenhaCaminhoXml("config_debug_monolinha.xml"), "<Configuracao />")
+                File.WriteAllText(Path.Combine(Dados, "xml", "config_debug_monolinha.xml"), "<Configuracao />")
                 Assert.True(TesteDoGravador.Aguarde(Function() File.Exists(Debug) AndAlso File.ReadAllText(Debug).Contains("<ConfigTensaoOk>true</ConfigTensaoOk>"), 10))
 
                 File.AppendAllText(Path.Combine(Dispositivo, "comandos"), "mudo" & vbLf)

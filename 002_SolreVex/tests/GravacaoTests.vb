@@ -113,7 +113,7 @@ Public Class ServidorSmtp
         Livre.Stop()
         _Processo = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:" & PortaSmtp) With {.RedirectStandardOutput = True})
         Threading.Thread.Sleep(1500)
-        UtilArquivoXml.GraveObjetoNoXml(UtilArquivoXml.ObtenhaCaminhoXml("email.xml"),
+        UtilArquivoXml.GraveObjetoNoXml(Path.Combine(Dados, "xml", "email.xml"),
             New ConfiguracaoEmail With {.ServidorSmtp = "127.0.0.1", .Porta = PortaSmtp, .Remetente = "gravador@lansaro.local", .Destinatarios = "supervisor@lansaro.local"})
     End Sub
 

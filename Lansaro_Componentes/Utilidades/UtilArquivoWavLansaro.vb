@@ -48,7 +48,10 @@ Namespace Utilidades
         Public Shared Sub FinalizeArquivoWavFechamentoDoSoftGravacao(ByVal NomeArquivo As String)
             Dim Pasta As String = New ServicoDeConfiguracaoGeral().ObtenhaConfiguracaoDeGravacao.CaminhoArquivoDeAudio
             If Not Directory.Exists(Pasta) Then Exit Sub
-            For Each Rec As String In Directory.GetFiles(Pasta, Path.GetFileNameWithoutExtension(NomeArquivo) & "_*.rec", SearchOption.AllDirectories)
+            ' Started through the link SolreVex.exe (Linux), the recorder's process name keeps the ".exe".
+            Dim Recs As IEnumerable(Of String) = Directory.GetFiles(Pasta, Path.GetFileNameWithoutExtension(NomeArquivo) & "_*.rec", SearchOption.AllDirectories).
+                Concat(Directory.GetFiles(Pasta, NomeArquivo & "_*.rec", SearchOption.AllDirectories)).Distinct()
+            For Each Rec As String In Recs
                 Try
                     FinalizeArquivoWav(Rec, Math.Max(0, New FileInfo(Rec).Length - TAMANHO_CABECALHO))
                 Catch ex As Exception

@@ -17,7 +17,10 @@ Namespace Utilidades
             End SyncLock
         End Function
 
-        ''' <summary>Written to a temporary file first, so a reader never sees half a file.</summary>
+        ''' <summary>
+        ''' Written to a temporary file that then replaces the file, so another program's reader never
+        ''' sees half a file, nor none.
+        ''' </summary>
         Public Shared Sub GraveObjetoNoXml(ByVal Caminho As String, ByVal Objeto As Object)
             SyncLock _Trava
                 Directory.CreateDirectory(Path.GetDirectoryName(Caminho))
@@ -26,8 +29,11 @@ Namespace Utilidades
                     Dim Serializador As New XmlSerializer(Objeto.GetType())
                     Serializador.Serialize(Arquivo, Objeto)
                 End Using
-                If File.Exists(Caminho) Then File.Delete(Caminho)
-                File.Move(Temporario, Caminho)
+                If File.Exists(Caminho) Then
+                    File.Replace(Temporario, Caminho, Nothing)
+                Else
+                    File.Move(Temporario, Caminho)
+                End If
             End SyncLock
         End Sub
 

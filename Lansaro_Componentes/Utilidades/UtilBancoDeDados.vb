@@ -58,6 +58,11 @@ Namespace Utilidades
                         Ligacao.DecodificouFsk, Ligacao.CodigoOcorrenciaDuranteGravacao).ExecuteNonQuery()
         End Sub
 
+        ''' <summary>Copies every call of one call table into another (each gets a new codigo there).</summary>
+        Public Shared Sub CopieLigacoes(ByVal Conexao As DbConnection, ByVal Origem As String, ByVal Destino As String)
+            CrieComando(Conexao, "INSERT INTO " & Destino & " (" & COLUNAS & ") SELECT " & COLUNAS & " FROM " & Origem).ExecuteNonQuery()
+        End Sub
+
         ''' <summary>Rows of a SELECT * over a call table, as calls.</summary>
         Public Shared Function LeiaLigacoes(ByVal Comando As DbCommand) As List(Of Ligacao)
             Dim Lista As New List(Of Ligacao)

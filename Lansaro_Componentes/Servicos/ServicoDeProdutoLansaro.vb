@@ -1,0 +1,7 @@
+Namespace Servicos
+
+    ''' <summary>The installed products. PelbeRo only constructs it.</summary>
+    Public Class ServicoDeProdutoLansaro
+    End Class
+
+End Namespace

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Every 60 seconds, converts to MP3 (with the lame program) the .wav recordings of stored calls whose
-''' FSK was already examined, points each call at its .mp3 and deletes the .wav.
+''' caller ID is known or whose FSK was already examined, points each call at its .mp3 and deletes the .wav.
 ''' </summary>
 Public Class GerenteDeConversaoMp3
 
@@ -19,7 +19,7 @@ Public Class GerenteDeConversaoMp3
             Using Conexao As DbConnection = ServicoDeConfiguracaoBancoDeDados.ObtenhaConexaoAberta()
                 For Each Tabela As String In UtilBancoDeDados.ObtenhaTabelasDeLigacao(Conexao)
                     Dim Ligacoes As List(Of Ligacao) = UtilBancoDeDados.LeiaLigacoes(UtilBancoDeDados.CrieComando(Conexao,
-                        "SELECT * FROM " & Tabela & " WHERE fsk_verificado = 1 AND deletada = 0 AND arquivo LIKE '%.wav'"))
+                        "SELECT * FROM " & Tabela & " WHERE (fsk_verificado = 1 OR bina <> '') AND deletada = 0 AND arquivo LIKE '%.wav'"))
                     For Each Ligacao As Ligacao In Ligacoes
                         Dim Wav As String = Ligacao.NomeDoArquivo
                         Dim Mp3 As String = Path.ChangeExtension(Wav, ".mp3")

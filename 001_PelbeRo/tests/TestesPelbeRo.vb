@@ -137,13 +137,21 @@ Public Class TestesPelbeRo
         Dim Wav As String = Path.Combine(_Dados, "conv.wav")
         Grave(Wav, Tom(440, 8000))
         Insira("ligacao_200001", "conv.wav", True)
+        ' Not yet examined: the FSK decoder still needs it, unless its caller ID is known already.
+        Grave(Path.Combine(_Dados, "espera.wav"), Tom(440, 800))
+        Insira("ligacao_200001", "espera.wav", False)
+        Grave(Path.Combine(_Dados, "bina.wav"), Tom(440, 800))
+        Insira("ligacao_200001", "bina.wav", False)
+        Valor("UPDATE ligacao_200001 SET bina = '1133334444' WHERE arquivo LIKE '%bina.wav'")
 
         Invoque(Crie(Of GerenteDeConversaoMp3)(), "ConvertaGravacoes")
 
         Dim Mp3 As String = Path.ChangeExtension(Wav, ".mp3")
         Assert.False(File.Exists(Wav))
         Assert.True(New FileInfo(Mp3).Length > 0)
-        Assert.Equal(Mp3, CStr(Valor("SELECT arquivo FROM ligacao_200001")))
+        Assert.Equal(Mp3, CStr(Valor("SELECT arquivo FROM ligacao_200001 WHERE arquivo LIKE '%conv.%'")))
+        Assert.True(File.Exists(Path.Combine(_Dados, "espera.wav")))
+        Assert.True(File.Exists(Path.Combine(_Dados, "bina.mp3")))
     End Sub
 
     <Fact>

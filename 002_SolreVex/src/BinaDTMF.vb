@@ -5,9 +5,8 @@ Public Class BinaDtmf
 
     Public Sub New(ByVal PosicaoBina As Integer, ByVal NumeroBina As String, ByVal DataBina As DateTime)
         Posicao = PosicaoBina
-        ' CInt throws on empty or non-numeric text and on values above Integer.MaxValue.
-        ' Leading zeros are lost: "0123" is stored as 123.
-        Numero = CInt(NumeroBina)
+        ' Kept as text, so leading zeros and numbers of any length stay as received.
+        Numero = NumeroBina
         Data = DataBina
     End Sub
 
@@ -23,13 +22,13 @@ Public Class BinaDtmf
         End Set
     End Property
 
-    Private _Numero As Integer
+    Private _Numero As String
 
-    Public Property Numero() As Integer
+    Public Property Numero() As String
         Get
             Return _Numero
         End Get
-        Set(ByVal value As Integer)
+        Set(ByVal value As String)
             _Numero = value
         End Set
     End Property

@@ -94,7 +94,7 @@ Public Class ControleDebugMonolinha
     Public Sub DebugStop(ByVal AmostraEmUsoFlash As Integer, ByVal AmostraSemUsoFlash As Integer)
         If Not DebugOk() Then Exit Sub
         ' Cleared before saving so the stop record carries no caller ID. The ring count is
-        ' kept because 0 is passed.
+        ' kept because 0 is passed, unless the line was in use: AtualizeDebug then clears it.
         _Debug.BinaDtmf = ""
         _Debug.BinaFsk = ""
         AtualizeDebug(_Debug, False, False, False, False, False, True, False, "", "", 0, AmostraEmUsoFlash, AmostraSemUsoFlash, 0, False)
@@ -144,8 +144,8 @@ Public Class ControleDebugMonolinha
             Debug.ehFsk = ehFsk
             Debug.ehOk = ehOk
             Debug.ehCaboDesconectado = ehCaboDesconectado
-            Debug.InUse = ehInUse
             Debug.EstavaEmUso = Debug.InUse
+            Debug.InUse = ehInUse
             Debug.ehStop = ehStop
             If Not String.IsNullOrEmpty(BinaDtmf) Then
                 ' Digits accumulate across calls: "12" and then "34" are stored as "1234".
@@ -181,8 +181,8 @@ Public Class ControleDebugMonolinha
     End Sub
 
     ''' <summary>
-    ''' Edits the stored record, not _Debug. The next AtualizeDebug saves _Debug with its own
-    ''' caller-ID fields and ring count. Nothing happens when no record exists.
+    ''' Clears the stored record's caller IDs and ring count, and keeps it as _Debug, so the next
+    ''' AtualizeDebug does not bring them back. Nothing happens when no record can be read.
     ''' </summary>
     Public Sub LimpaBinaChamadaPerdida()
         Dim d As DebugMonolinha = ObtenhaDebugMonolinha()
@@ -193,6 +193,7 @@ Public Class ControleDebugMonolinha
             d.BinaDtmf = ""
             d.CountRing = 0
             ObtenhaServicoDebugMonolinha.SalveDebugMonolinha(d)
+            _Debug = d
         End If
     End Sub
     Private Sub ConfigureEspiaoDePasta()

@@ -56,6 +56,9 @@ Public Class GerenteDeGravacao
     Private _DataUltimaAtualizacaoLigacaoEmCurso As DateTime
     Private _BufferAcumuladoTempoReal As Byte() = New Byte() {}
     Private _BufferAcumuladoAudio As Byte() = New Byte() {}
+    ' Serial packets and the ring, supervisor and caller-ID timers run on different threads; each
+    ' holds this lock while it reads or changes the open call and its buffers.
+    Private ReadOnly _TravaLigacao As New Object
 
     Private Function ObtenhaControladorDebug() As ControleDebugMonolinha
         If _ControleDebugMonolinha Is Nothing Then
@@ -334,6 +337,7 @@ Public Class GerenteDeGravacao
     Public Sub TrateBufferSerial(ByVal Buffer() As Byte, ByVal Qtde As Integer) Handles _Serial.TrateBufferSerial
         ' Holds the last step reached, which is printed when an exception is logged.
         Dim OndeEsta As String = "Vazio"
+        Monitor.Enter(_TravaLigacao)
         Try
             OndeEsta = "ProtocoloMono"
             Dim Protocolo As ProtocoloMonolinhaUsb = UtilBufferSerial.ObtenhaProtocoloMonolinha(Buffer)
@@ -432,6 +436,8 @@ Public Class GerenteDeGravacao
             Console.WriteLine(">>>TrateBufferSerial\" & OndeEsta & "<<<")
 
 
+        Finally
+            Monitor.Exit(_TravaLigacao)
         End Try
     End Sub
 
@@ -561,6 +567,7 @@ Public Class GerenteDeGravacao
     End Sub
     Private Sub AtualizeLigAndamentoSupervisor()
 
+        Monitor.Enter(_TravaLigacao)
         Try
             ' The timer stops itself for each 1.3 s update and is restarted on both paths.
             FinalizeTimerAtualizeXml()
@@ -590,6 +597,8 @@ Public Class GerenteDeGravacao
             InicieTimerAtualizeXml()
         Catch ex As Exception
             InicieTimerAtualizeXml()
+        Finally
+            Monitor.Exit(_TravaLigacao)
         End Try
 
     End Sub
@@ -638,14 +647,16 @@ Public Class GerenteDeGravacao
             If _Ligacao Is Nothing Then
             Else
                 ' Calls whose file name contains ".rec" are never stored, and neither are calls
-                ' under the minimum time. Errors here are swallowed so the rest of finalizing goes
+                ' under the minimum time. Errors here are logged, and the rest of finalizing goes
                 ' on.
                 If _Ligacao.NomeDoArquivo.Contains(".rec") = False AndAlso LigacaoRespeitouTempoMinimoDeLigacao(_Ligacao.DataDeInicioLigacao, ehChamadaPerdida) Then
                     ObtenhaServicoDeLigacao.CadastreLigacao(0, _Ligacao, "")
                 End If
             End If
         Catch ex As Exception
-
+            Console.WriteLine(ex)
+            LansaroGerenciadorDeExcessoes.RegistreExcessao(ex, "", "")
+            Console.WriteLine(">>>GraveNoBancoDeDados<<<")
         End Try
     End Sub
     Private Sub AtualizaSupervisoresIntegracao()
@@ -974,6 +985,7 @@ Public Class GerenteDeGravacao
         _ControleFluxo.EstaTratandoRing = False
         _ControleFluxo.EstaTratandoFsk = False
         _ControleFluxo.EstaTratandoDtmf = False
+        _ControleFluxo.EstaTratandoChamadaPerdida = False
         _BufferAcumuladoAudio = New Byte() {}
         Me._BufferAcumuladoTempoReal = New Byte() {}
 
@@ -1043,21 +1055,21 @@ Public Class GerenteDeGravacao
     End Sub
     Private Sub EnvieBinaDtmfIntegracao()
 
+        SyncLock _TravaLigacao
+            If Not _Ligacao Is Nothing Then
 
-        If Not _Ligacao Is Nothing Then
+                ObtenhaServicoDeIntegracao.EnvieMsgBinaRecebida(_Ligacao.NumeroDoCanal, _Ligacao.NumeroDaBina)
 
-            ObtenhaServicoDeIntegracao.EnvieMsgBinaRecebida(_Ligacao.NumeroDoCanal, _Ligacao.NumeroDaBina)
+            End If
 
-        End If
+            ' Dropping the timer makes the next call create a fresh one with its own interval.
+            If Not _TimerBinaIntegracao Is Nothing Then
 
-        ' Dropping the timer makes the next call create a fresh one with its own interval.
-        If Not _TimerBinaIntegracao Is Nothing Then
+                _TimerBinaIntegracao.Stop()
+                _TimerBinaIntegracao = Nothing
 
-            _TimerBinaIntegracao.Stop()
-            _TimerBinaIntegracao = Nothing
-
-        End If
-
+            End If
+        End SyncLock
 
     End Sub
     Private Function ObtenhaBina(ByVal Lista As List(Of String)) As String
@@ -1195,16 +1207,18 @@ Public Class GerenteDeGravacao
 
         ' The timer stops itself, so it fires once per series of rings. TrateRing restarts it on
         ' every ring, so it fires 8 s after the last one.
-        FinalizeTimerRing()
+        SyncLock _TravaLigacao
+            FinalizeTimerRing()
 
-        ' If a call was opened by ring or DTMF and no audio followed, it is closed as a missed
-        ' call.
-        If _Ligacao Is Nothing OrElse _Ligacao.IniciouGravacao Then
-        Else
-            FinalizeGravacao(False, False, False, True)
-            ObtenhaControladorDebug.LimpaBinaChamadaPerdida()
+            ' If a call was opened by ring or DTMF and no audio followed, it is closed as a missed
+            ' call.
+            If _Ligacao Is Nothing OrElse _Ligacao.IniciouGravacao Then
+            Else
+                FinalizeGravacao(False, False, False, True)
+                ObtenhaControladorDebug.LimpaBinaChamadaPerdida()
 
-        End If
+            End If
+        End SyncLock
 
     End Sub
 
@@ -1251,7 +1265,7 @@ Public Class GerenteDeGravacao
     End Sub
     Private Sub EscrevaBufferArquivo(ByVal BufferAtual As Byte(), ByVal ehFimLigacao As Boolean)
         If _Ligacao IsNot Nothing Then
-            VerifiqueEscutaEmTempoReal(1, BufferAtual, BufferAtual.Length)
+            VerifiqueEscutaEmTempoReal(_Canal, BufferAtual, BufferAtual.Length)
             'acumule bufferAudio
             If Not ehFimLigacao Then
                 AcumuleBufferAudio(BufferAtual)

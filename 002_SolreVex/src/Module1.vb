@@ -19,6 +19,9 @@ Module Module1
                 ObtenhaGerente(CanalDoGravador).InicieGravadorMonolinha()
             End If
         Catch ex As Exception
+            Console.WriteLine(ex)
+            Lansaro_Componentes.Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(ex, "", "")
+            Environment.ExitCode = 1
         End Try
     End Sub
 

@@ -4,14 +4,14 @@ Imports Lansaro_Componentes.Excessoes
 Public Class UDPEscutaTempoReal
 
     ''' <summary>
-    ''' Only the first qtde bytes are sent. A new UdpClient is made on every call. Errors are logged
-    ''' and not rethrown, so sending never stops the caller.
+    ''' Only the first qtde bytes are sent. A new UdpClient is made and closed on every call. Errors
+    ''' are logged and not rethrown, so sending never stops the caller.
     ''' </summary>
     Public Sub EnvieBufferPCM(IP As String, Porta As Integer, Buffer() As Byte, qtde As Integer)
         Try
-            Dim udp As UdpClient = Nothing
-            udp = New UdpClient(IP, Porta)
-            udp.Send(Buffer, qtde)
+            Using udp As New UdpClient(IP, Porta)
+                udp.Send(Buffer, qtde)
+            End Using
         Catch ex As Exception
             LansaroGerenciadorDeExcessoes.RegistreExcessao(ex, "", "")
         End Try

@@ -210,13 +210,13 @@ Public Class UtilBufferSerial
 
             'Fsk de 10 ou 11 digitos
             Dim z As Integer = FskTotal.IndexOf(DataAtual_MMdd) + 10
-            Dim v As String = FskTotal.Substring(z, 1)
 
             If FskTotal.Length >= y Then
+                Dim v As String = FskTotal.Substring(z, 1)
                 Dim FskTotal10Digitos As String = FskTotal.Substring(x, 10)
-                ' When the number's third character is 9, 11 characters are taken without a
-                ' numeric check. Otherwise it takes 10, which must be numeric.
-                If v = "9" Then
+                ' When the number's third character is 9 and an eleventh follows, 11 characters
+                ' are taken without a numeric check. Otherwise it takes 10, which must be numeric.
+                If v = "9" AndAlso FskTotal.Length > y Then
                     FskTotal10Digitos = FskTotal.Substring(x, 11)
                     Return FskTotal10Digitos
                 ElseIf IsNumeric(FskTotal10Digitos) = True Then

@@ -36,6 +36,9 @@ Public Class GravacaoTests
         Dim Ligacao As Ligacao = Assert.Single(Pendentes())
         Assert.Equal(TipoDeLigacao.ChamadaPerdida, Ligacao.TipoLigacao)
         Assert.Equal(44, New FileInfo(Ligacao.NomeDoArquivo).Length)
+        ' The debug record's ring count, cleared with the missed call, stays cleared at the next event.
+        Envie(Audio(100))
+        Assert.Equal(0, New ServicoDeDebugMonolinha().ObtenhaDebugMonolinha().CountRing)
     End Sub
 
     <Fact>
@@ -44,6 +47,12 @@ Public Class GravacaoTests
         Envie(Audio(100))
         Envie(PARADA)
         Assert.Equal("34", Assert.Single(Pendentes()).NumeroDaBina)
+        ' The next call is no longer held as a missed call: a stop right after its first packet closes
+        ' it (a second later, as a file name holds the call's start to the second).
+        Threading.Thread.Sleep(1000)
+        Envie(Audio(100))
+        Envie(PARADA)
+        Assert.Equal(2, Pendentes().Count)
     End Sub
 
     <Fact>

@@ -25,6 +25,8 @@ Public Class ProtocoloTests
     <InlineData("1133334444", "1133334444")>
     <InlineData("11933334444", "11933334444")>
     <InlineData("11A3334444", Nothing)>
+    <InlineData("1193334444", "1193334444")>
+    <InlineData("11", Nothing)>
     Public Sub BinaFskPrecisaDaDataDeHojeEDeDezOuOnzeDigitos(ByVal Numero As String, ByVal Esperado As String)
         Dim Texto As Byte() = Text.Encoding.ASCII.GetBytes(Now.ToString("MMddHHmm") & Numero)
         Dim Protocolo = UtilBufferSerial.ObtenhaProtocoloMonolinha(New Byte() {&HFF, 1, Texto.Length}.Concat(Texto).ToArray())

@@ -237,6 +237,7 @@ Public Class GerarPDF
 
         _PdfContent = writer.DirectContent
         _PdfContent.MoveTo(30, document.PageSize.Height - 35)
+        _PdfContent.LineTo(document.PageSize.Width - 30, document.PageSize.Height - 35)
         _PdfContent.Stroke()
 
     End Sub
@@ -357,16 +358,14 @@ Public Class GerarPDF
     End Sub
 
     ''' <summary>
-    ''' Converts seconds to HH:mm:ss through a DateTime built from ticks. For example, 3725 gives
-    ''' "01:02:05". Durations of 24 hours or more drop whole days (90061 gives "01:01:01"). A
-    ''' negative value throws, and the Gere methods catch it.
+    ''' Converts seconds to HH:mm:ss, whole days counted in the hours. For example, 3725 gives
+    ''' "01:02:05" and 90061 gives "25:01:01".
     ''' </summary>
     Private Function ObtenhaDuracaoFormatada(ByVal Duracao As Integer) As String
 
         Dim Ts As TimeSpan = New TimeSpan(0, 0, Duracao)
-        Dim Dt As DateTime = New DateTime(Ts.Ticks)
 
-        Return Dt.ToString("HH:mm:ss")
+        Return Int(Ts.TotalHours).ToString("00") & Ts.ToString("\:mm\:ss")
 
     End Function
 
@@ -483,9 +482,7 @@ Public Class GerarPDF
     Private Sub MostreRelatorioTempo(ByVal Tabela As PdfPTable)
 
         Tabela.AddCell(CriaCelulas("Total (Tempo): ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        ' Totals of 24 hours or more lose whole days, as in ObtenhaDuracaoFormatada. For example,
-        ' 26 hours prints "02:00:00".
-        Tabela.AddCell(CriaCelulas(New Date(_Relatorio.TempoTotalLigacoes.Ticks).ToString("HH:mm:ss"), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoes.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CrieCelulaEmBranco())
@@ -497,15 +494,15 @@ Public Class GerarPDF
         PuleUmaLinha(Tabela)
 
         Tabela.AddCell(CriaCelulas("Efetuadas:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(New Date(_Relatorio.TempoTotalLigacoesEfetuadas.Ticks).ToString("HH:mm:ss"), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesEfetuadas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CriaCelulas("Recebidas:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(New Date(_Relatorio.TempototalLigacoesRecebidas.Ticks).ToString("HH:mm:ss"), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempototalLigacoesRecebidas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CriaCelulas("Não Atendidas:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(New Date(_Relatorio.TempoTotalLigacoesNaoAtendidas.Ticks).ToString("HH:mm:ss"), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesNaoAtendidas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CriaCelulas("Sem Identificação:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(New Date(_Relatorio.TempoTotalLigacoesSemIdent.Ticks).ToString("HH:mm:ss"), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesSemIdent.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         PuleUmaLinha(Tabela)
         PuleUmaLinha(Tabela)
         PuleUmaLinha(Tabela)

@@ -23,7 +23,7 @@ Partial Public Class UserControl1
     Public Sub MostreDaInicioFimPesquisaAvancada()
 
         ' Both ends of the range start on the current day. The string goes back through the
-        ' setters below, so it must stay parseable by Convert.ToDateTime.
+        ' setters below, which read it as dd/MM/yyyy.
         DataInicio = Now.ToString("dd/MM/yyyy")
         DataFim = Now.ToString("dd/MM/yyyy")
     End Sub
@@ -37,13 +37,13 @@ Partial Public Class UserControl1
             Return txtDataInicio.Text
         End Get
         Set(ByVal value As String)
-            ' The text box is written before parsing. If Convert.ToDateTime throws under the
-            ' current culture, the text already holds the new value.
+            ' The text box is written before parsing. If the value is not a dd/MM/yyyy date, the
+            ' text already holds it when the parse throws.
             txtDataInicio.Text = value
             ' Only DisplayDate is set, not SelectedDate. Setting it does not raise
             ' SelectedDateChanged, so the setter and the picker handlers cannot call each other in
             ' a loop.
-            Me.DatePickInicio.DisplayDate = Convert.ToDateTime(value)
+            Me.DatePickInicio.DisplayDate = Date.ParseExact(value, "dd/MM/yyyy", Globalization.CultureInfo.CurrentCulture)
         End Set
     End Property
     Public Property DataFim() As String
@@ -53,7 +53,7 @@ Partial Public Class UserControl1
         End Get
         Set(ByVal value As String)
             txtDataFim.Text = value
-            Me.DatePickFim.DisplayDate = Convert.ToDateTime(value)
+            Me.DatePickFim.DisplayDate = Date.ParseExact(value, "dd/MM/yyyy", Globalization.CultureInfo.CurrentCulture)
         End Set
     End Property
     Public Property Recebida() As Boolean
@@ -200,12 +200,14 @@ Partial Public Class UserControl1
     End Function
     Private Sub DatePickInicio_SelectedDateChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles DatePickInicio.SelectedDateChanged
         ' The picker's choice is copied into the read-only text box, which is what DataInicio
-        ' returns to the search.
+        ' returns to the search. A cleared picker leaves the box as it was.
+        If Not Me.DatePickInicio.SelectedDate.HasValue Then Return
         DataInicio = Me.DatePickInicio.SelectedDate.Value.ToString("dd/MM/yyyy")
         LimpePesquisaGeral()
     End Sub
 
     Private Sub DatePickFim_SelectedDateChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles DatePickFim.SelectedDateChanged
+        If Not Me.DatePickFim.SelectedDate.HasValue Then Return
         DataFim = Me.DatePickFim.SelectedDate.Value.ToString("dd/MM/yyyy")
         LimpePesquisaGeral()
     End Sub

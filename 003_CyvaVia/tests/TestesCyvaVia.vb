@@ -200,6 +200,11 @@ Public Class TestesCyvaVia
         Assert.Contains("(Canal 987602)", TextoCompleto)
         Assert.Contains("(" & L.Fone2 & ")", TextoCompleto)
         Assert.Contains("(00:02:00)", TextoCompleto)
+        ' A total of a day or more keeps its whole days in the hours.
+        Dim Longa As New List(Of Ligacao) From {New Ligacao With {.NumeroDoCanal = 1, .TipoLigacao = TipoDeLigacao.ChamadaRecebida, .LigacaoDuracao = 90061}}
+        Dim Longo As String = Path.Combine(Dados, "longo.pdf")
+        Call New GerarPDF(Imagem).GereArquivoPDFSimples(Longo, New RelatorioGeralDeGravacoes(Longa, 0), Jan1, Jan31)
+        Assert.Contains("(25:01:01)", TextoDoPdf(Longo))
     End Sub
 
     ''' <summary>The first page's content stream, whose text shows as (string) Tj.</summary>

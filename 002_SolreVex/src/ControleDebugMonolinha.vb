@@ -185,15 +185,15 @@ Public Class ControleDebugMonolinha
     ''' AtualizeDebug does not bring them back. Nothing happens when no record can be read.
     ''' </summary>
     Public Sub LimpaBinaChamadaPerdida()
-        Dim d As DebugMonolinha = ObtenhaDebugMonolinha()
-        If d Is Nothing Then
+        Dim Debug As DebugMonolinha = ObtenhaDebugMonolinha()
+        If Debug Is Nothing Then
 
         Else
-            d.BinaFsk = ""
-            d.BinaDtmf = ""
-            d.CountRing = 0
-            ObtenhaServicoDebugMonolinha.SalveDebugMonolinha(d)
-            _Debug = d
+            Debug.BinaFsk = ""
+            Debug.BinaDtmf = ""
+            Debug.CountRing = 0
+            ObtenhaServicoDebugMonolinha.SalveDebugMonolinha(Debug)
+            _Debug = Debug
         End If
     End Sub
     Private Sub ConfigureEspiaoDePasta()

@@ -20,7 +20,7 @@ Public Class GerenteDeGravacao
     Private _TaxaTransferencia As Integer = 0
     Private _DataUltimaVerificacaoConexao As Date = Now()
     Private _EstaConectado As Boolean = False
-    Private _ProtocoloMononinha As New ProtocoloMonolinhaUsb
+    Private _ProtocoloMonolinha As New ProtocoloMonolinhaUsb
     Private _TimerRing As Timers.Timer = Nothing
     Private _TimerEnvieTesteDeConexao As Timers.Timer
     Private _TimerVerificacaoDeConexaoComHardware As Timers.Timer
@@ -43,7 +43,7 @@ Public Class GerenteDeGravacao
     Public _SistemaIniciado As Boolean = False
     Private _SrvDeLigacao As Servicos.ServicoDeLigacao = Nothing
     Private _ServicoDeIntegracao As ServicoDeIntegracao = Nothing
-    Private _Srv As ServicoDeEscutaEmTempoReal = Nothing
+    Private _ServicoDeEscutaEmTempoReal As ServicoDeEscutaEmTempoReal = Nothing
     Private _ServicoDeOcorrencia As Servicos.ServicoDeOcorrencia = Nothing
     Private _ServicoDeConexaoDeHardware As Servicos.ServicoDeConexaoDeHardware = Nothing
     Private _SrvNotificacao As ServicoDeNotificacao = Nothing
@@ -73,8 +73,7 @@ Public Class GerenteDeGravacao
     ''' </summary>
     Private Function ObtenhaConfiguracaoGrv() As ConfiguracaoGravacao
         If _ConfigGravacao Is Nothing Then
-            Dim SGC = New ServicoDeConfiguracaoGeral()
-            _ConfigGravacao = SGC.ObtenhaConfiguracaoDeGravacao
+            _ConfigGravacao = New ServicoDeConfiguracaoGeral().ObtenhaConfiguracaoDeGravacao
         End If
 
         Return _ConfigGravacao
@@ -95,10 +94,10 @@ Public Class GerenteDeGravacao
         Return _ServicoDeIntegracao
     End Function
     Private Function ObtenhaServicoEscutaTempoReal() As ServicoDeEscutaEmTempoReal
-        If _Srv Is Nothing Then
-            _Srv = New ServicoDeEscutaEmTempoReal
+        If _ServicoDeEscutaEmTempoReal Is Nothing Then
+            _ServicoDeEscutaEmTempoReal = New ServicoDeEscutaEmTempoReal
         End If
-        Return _Srv
+        Return _ServicoDeEscutaEmTempoReal
     End Function
     Private Function ObtenhaServicoDeOcorrencia() As Servicos.ServicoDeOcorrencia
         If _ServicoDeOcorrencia Is Nothing Then
@@ -342,7 +341,7 @@ Public Class GerenteDeGravacao
             OndeEsta = "ProtocoloMono"
             Dim Protocolo As ProtocoloMonolinhaUsb = UtilBufferSerial.ObtenhaProtocoloMonolinha(Buffer)
             ' Replaced even when parsing returns Nothing.
-            _ProtocoloMononinha = Protocolo
+            _ProtocoloMonolinha = Protocolo
             OndeEsta = "ObtenhaProtocoloMonolinha"
             If Protocolo IsNot Nothing Then
 
@@ -456,7 +455,7 @@ Public Class GerenteDeGravacao
             _NumeroSerialGravador = Serial
             _EstaConectado = True
             _SistemaIniciado = True
-            ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(2, 1, Serial, Now, Now, 1))
+            ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(2, ProdutosLansaro.Monolinha, Serial, Now, Now, 1))
             ObtenhaServicoDeConexaoDeHardware.GraveConexaoHardware(New ConexaoDeHardware(ProdutosLansaro.Monolinha, Serial, Porta, Now, True))
         Catch ex As Exception
             Console.WriteLine(ex)
@@ -478,8 +477,8 @@ Public Class GerenteDeGravacao
         Try
 
             Console.WriteLine(">>> Inicie Gravador Monolinha...<<<")
-            Dim Controlador As ControleDebugMonolinha = ObtenhaControladorDebug()
-            ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(1, 1, _NumeroSerialGravador, Now, Now, 1))
+            ObtenhaControladorDebug()
+            ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(1, ProdutosLansaro.Monolinha, _NumeroSerialGravador, Now, Now, 1))
             InicieTodosTimers()
 
         Catch ex As Exception
@@ -538,15 +537,15 @@ Public Class GerenteDeGravacao
 
         End If
 
-        ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(_Ocorrencia, 1, _NumeroSerialGravador, Now, Now, 1))
+        ObtenhaServicoDeOcorrencia.RegistreOcorrencia(New Ocorrencia(_Ocorrencia, ProdutosLansaro.Monolinha, _NumeroSerialGravador, Now, Now, 1))
 
         ObtenhaServicoDeIntegracao.EnvieMsgErro()
         ' Each hardware record is saved on its own. One failure does not stop the rest.
-        For Each ch As ConexaoDeHardware In Lista
+        For Each Conexao As ConexaoDeHardware In Lista
             Try
-                If ch.ProdutoLansaro = ProdutosLansaro.Monolinha Then
-                    ch.EstaConectado = False
-                    ObtenhaServicoDeConexaoDeHardware.GraveConexaoHardware(ch)
+                If Conexao.ProdutoLansaro = ProdutosLansaro.Monolinha Then
+                    Conexao.EstaConectado = False
+                    ObtenhaServicoDeConexaoDeHardware.GraveConexaoHardware(Conexao)
 
                 End If
             Catch ex As Exception
@@ -580,7 +579,7 @@ Public Class GerenteDeGravacao
 
                 ' With no open call, an idle entry is published. It carries the caller ID and type
                 ' of the last finished call.
-                _LigAndamentoSupervisor = UtilLigacaoEmAndamento.ObtenhaNovaLigacao(1, _Canal, False)
+                _LigAndamentoSupervisor = UtilLigacaoEmAndamento.ObtenhaNovaLigacao(ProdutosLansaro.Monolinha, _Canal, False)
                 If Not _UltimaLigacaoEmAndamentoSupervisor Is Nothing Then
 
                     _LigAndamentoSupervisor.Bina = _UltimaLigacaoEmAndamentoSupervisor.Bina
@@ -611,7 +610,7 @@ Public Class GerenteDeGravacao
         _ListaDeLigacoesEmAndamento.Clear()
         _ListaDeLigacoesEmAndamento.Add(LigacaoEmAndamento)
 
-        ObtenhaServicoDeLigacao.RegistreListaLigacaoEmCurso(1, _ListaDeLigacoesEmAndamento, "")
+        ObtenhaServicoDeLigacao.RegistreListaLigacaoEmCurso(ProdutosLansaro.Monolinha, _ListaDeLigacoesEmAndamento, "")
 
     End Sub
     Private Sub AtualizeOcorrencia(ByVal Ocorrencia As Integer)
@@ -729,9 +728,9 @@ Public Class GerenteDeGravacao
         ' cleared even when no listener asked for this channel.
         If Me._BufferAcumuladoTempoReal.Length >= 20000 Then
             Dim Lista As List(Of EscutaTempoReal) = ObtenhaServicoEscutaTempoReal.ObtenhaSolicitacoesDeEscutaEmTempoReal()
-            For Each SlEscuta As EscutaTempoReal In Lista
-                If SlEscuta.Canal = Canal Then
-                    ObtenhaUDPEscutaTempoReal().EnvieBufferPCM(SlEscuta.IPSolicitante, SlEscuta.Porta, Me._BufferAcumuladoTempoReal, _BufferAcumuladoTempoReal.Length)
+            For Each Solicitacao As EscutaTempoReal In Lista
+                If Solicitacao.Canal = Canal Then
+                    ObtenhaUDPEscutaTempoReal().EnvieBufferPCM(Solicitacao.IPSolicitante, Solicitacao.Porta, Me._BufferAcumuladoTempoReal, _BufferAcumuladoTempoReal.Length)
 
                 End If
 
@@ -779,7 +778,7 @@ Public Class GerenteDeGravacao
 
     End Sub
     Private Sub CrieNovaLigacao(ByVal Tipo As TipoDeLigacao, Optional ByVal Bina As String = "")
-        _Ligacao = New Ligacao("", "", _Canal, Tipo, Bina, New List(Of Contato), "", _NumeroSerialGravador, 1, Now, Nothing, Now, Nothing, 0, False, False, "", 0, "", "")
+        _Ligacao = New Ligacao("", "", _Canal, Tipo, Bina, New List(Of Contato), "", _NumeroSerialGravador, ProdutosLansaro.Monolinha, Now, Nothing, Now, Nothing, 0, False, False, "", 0, "", "")
 
     End Sub
     Private Sub AtualizeLigacaoIniciada()
@@ -1251,7 +1250,7 @@ Public Class GerenteDeGravacao
         ' 100-byte buffer plus a 30-byte block becomes 130 bytes, and the block is copied at
         ' offset 100. An empty block leaves the length unchanged.
         ReDim Preserve Me._BufferAcumuladoTempoReal(Me._BufferAcumuladoTempoReal.Length + (QtdeRealEscrever - 1))
-        System.Buffer.BlockCopy(BufferAtual, 0, Me._BufferAcumuladoTempoReal, 0 + Me._BufferAcumuladoTempoReal.Length - QtdeRealEscrever,
+        System.Buffer.BlockCopy(BufferAtual, 0, Me._BufferAcumuladoTempoReal, Me._BufferAcumuladoTempoReal.Length - QtdeRealEscrever,
                    QtdeRealEscrever)
     End Sub
     Private Sub AcumuleBufferAudio(ByVal BufferAtual As Byte())
@@ -1260,7 +1259,7 @@ Public Class GerenteDeGravacao
         ' Same growth rule as the live-listening buffer. The upper bound is Length + n - 1, and
         ' the new block lands at the old length.
         ReDim Preserve Me._BufferAcumuladoAudio(Me._BufferAcumuladoAudio.Length + (QtdeRealEscrever - 1))
-        System.Buffer.BlockCopy(BufferAtual, 0, Me._BufferAcumuladoAudio, 0 + Me._BufferAcumuladoAudio.Length - QtdeRealEscrever,
+        System.Buffer.BlockCopy(BufferAtual, 0, Me._BufferAcumuladoAudio, Me._BufferAcumuladoAudio.Length - QtdeRealEscrever,
                    QtdeRealEscrever)
     End Sub
     Private Sub EscrevaBufferArquivo(ByVal BufferAtual As Byte(), ByVal ehFimLigacao As Boolean)

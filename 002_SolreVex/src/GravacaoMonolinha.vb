@@ -46,11 +46,7 @@ Public Class GravacaoMonolinha
         End Set
     End Property
 
-    ''' <summary>
-    ''' ehChamadaRecebida reads and writes this same property, so both names always give the
-    ''' same value.
-    ''' </summary>
-    Public Property _ehChamadaRecebida As Boolean
+    Private _ehChamadaRecebida As Boolean
 
     Public Property ehChamadaRecebida() As Boolean
         Get

@@ -100,16 +100,13 @@ Public Class ProtocoloMonolinhaUsb
         End Set
     End Property
 
-    Private _ValorAmostraUsoAtual As Integer
-    ''' <summary>
-    ''' The property name differs from its backing field. Both refer to the current pin sample.
-    ''' </summary>
+    Private _ValorAmostraAtualDoPino As Integer
     Public Property ValorAmostraAtualDoPino() As Integer
         Get
-            Return _ValorAmostraUsoAtual
+            Return _ValorAmostraAtualDoPino
         End Get
         Set(ByVal value As Integer)
-            _ValorAmostraUsoAtual = value
+            _ValorAmostraAtualDoPino = value
         End Set
     End Property
     Private _ValorAmostraInUse As Integer

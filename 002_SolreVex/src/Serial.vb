@@ -164,18 +164,18 @@ Public Class Serial
 
     '###Rotina que receberá o buffer vindo do Serial
     Public Sub DataReceived(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs) Handles _Porta.DataReceived
-        Dim byteaux As Byte() = New Byte() {}
+        Dim BufferLido As Byte() = New Byte() {}
         Dim Port As SerialPort = DirectCast(sender, SerialPort)
         ' Only the count seen on entry is read. If it is zero, ReDim gives an empty array and
         ' nothing is raised.
-        Dim qtdeInt As Integer = Port.BytesToRead
-        ReDim byteaux(qtdeInt - 1)
-        Dim auxRead As Integer
+        Dim QtdeDisponivel As Integer = Port.BytesToRead
+        ReDim BufferLido(QtdeDisponivel - 1)
+        Dim QtdeLida As Integer
         If Port.BytesToRead > 0 Then
-            auxRead = Port.Read(byteaux, 0, qtdeInt)
+            QtdeLida = Port.Read(BufferLido, 0, QtdeDisponivel)
             ' Read can return fewer bytes than requested, so handlers must use Qtde, not
             ' Buffer.Length. A new array is made per event.
-            RaiseEvent TrateBufferSerial(byteaux, auxRead)
+            RaiseEvent TrateBufferSerial(BufferLido, QtdeLida)
         Else
             Exit Sub
         End If

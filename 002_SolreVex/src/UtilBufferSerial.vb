@@ -164,7 +164,7 @@ Public Class UtilBufferSerial
     ''' Same length-prefixed layout as Serial, type 01. The packet is consumed even when no number
     ''' is found; then ProtocoloPossuiFsk stays unset.
     ''' </summary>
-    Private Shared Function CarregueFsk(ByVal Buffer() As Byte, ByVal PosicaoAtual As Integer, ByRef Protocolo As ProtocoloMonolinhaUsb)
+    Private Shared Function CarregueFsk(ByVal Buffer() As Byte, ByVal PosicaoAtual As Integer, ByRef Protocolo As ProtocoloMonolinhaUsb) As Integer
         'Começa-se de proximo com 8 digitos
         Dim ProximaPosicao As Integer = PosicaoAtual + 2
         Dim ProximaPosicaoRetorno As Integer = 0
@@ -205,20 +205,19 @@ Public Class UtilBufferSerial
         If FskTotal.Contains(DataAtual_MMdd) Then
             ' The number starts 8 characters after the date. For example, a date at 4 puts the
             ' number at 12, and the digit tested is at 14.
-            Dim x As Integer = FskTotal.IndexOf(DataAtual_MMdd) + 8
-            Dim y As Integer = x + 10
+            Dim InicioDoNumero As Integer = FskTotal.IndexOf(DataAtual_MMdd) + 8
+            Dim FimDosDezDigitos As Integer = InicioDoNumero + 10
 
             'Fsk de 10 ou 11 digitos
-            Dim z As Integer = FskTotal.IndexOf(DataAtual_MMdd) + 10
+            Dim PosicaoDoTerceiroDigito As Integer = FskTotal.IndexOf(DataAtual_MMdd) + 10
 
-            If FskTotal.Length >= y Then
-                Dim v As String = FskTotal.Substring(z, 1)
-                Dim FskTotal10Digitos As String = FskTotal.Substring(x, 10)
+            If FskTotal.Length >= FimDosDezDigitos Then
+                Dim TerceiroDigito As String = FskTotal.Substring(PosicaoDoTerceiroDigito, 1)
+                Dim FskTotal10Digitos As String = FskTotal.Substring(InicioDoNumero, 10)
                 ' When the number's third character is 9 and an eleventh follows, 11 characters
                 ' are taken without a numeric check. Otherwise it takes 10, which must be numeric.
-                If v = "9" AndAlso FskTotal.Length > y Then
-                    FskTotal10Digitos = FskTotal.Substring(x, 11)
-                    Return FskTotal10Digitos
+                If TerceiroDigito = "9" AndAlso FskTotal.Length > FimDosDezDigitos Then
+                    Return FskTotal.Substring(InicioDoNumero, 11)
                 ElseIf IsNumeric(FskTotal10Digitos) = True Then
                     Return FskTotal10Digitos
                 Else
@@ -270,7 +269,7 @@ Public Class UtilBufferSerial
                     Return ProtocoloFuncaoMonolinha.Serial
                 Case 7 '###Indicativo 1 - OK
                     Return ProtocoloFuncaoMonolinha.Ok
-                Case 8 '###Indicativo 2 - Caco Desconectado
+                Case 8 '###Indicativo 2 - Cabo Desconectado
                     Return ProtocoloFuncaoMonolinha.CaboDesconectado
                 Case 9 '###Indicativo 3 - Config Tensao/Limite
                     Return ProtocoloFuncaoMonolinha.ConfigTensao

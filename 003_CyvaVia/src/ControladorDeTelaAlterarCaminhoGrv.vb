@@ -38,14 +38,13 @@ Public Class ControladorDeTelaAlterarCaminhoGrv
   End Sub
 
   ''' <summary>
-  ''' Stored codes 1, 3 and 2 select Access, SQL Server and MySQL. Any other code leaves all three
-  ''' unchecked.
+  ''' Any stored type other than Access, SQL Server and MySQL leaves all three unchecked.
   ''' </summary>
   Private Sub CarregueConfigBanco()
-    Dim objFile As ConfiguracaoBancoDeDados = ServicoDeConfiguracaoBancoDeDados.ObtenhaConfiguracaoBancoDeDados()
-    _Tela.ehAcess = objFile.TipoBanco = 1
-    _Tela.ehSqlServer = objFile.TipoBanco = 3
-    _Tela.ehMySql = objFile.TipoBanco = 2
+    Dim ConfigBanco As ConfiguracaoBancoDeDados = ServicoDeConfiguracaoBancoDeDados.ObtenhaConfiguracaoBancoDeDados()
+    _Tela.ehAcess = ConfigBanco.TipoBanco = Enumeradores.TipoDeBanco.Access
+    _Tela.ehSqlServer = ConfigBanco.TipoBanco = Enumeradores.TipoDeBanco.SqlServer
+    _Tela.ehMySql = ConfigBanco.TipoBanco = Enumeradores.TipoDeBanco.MySql
   End Sub
 
 #End Region

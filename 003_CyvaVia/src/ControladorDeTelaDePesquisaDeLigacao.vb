@@ -1,14 +1,14 @@
 ''' <summary>
-''' Runs the searches of one search control (UserControl1) and shows their calls in its grid. Every
+''' Runs the searches of one search control (ctlPesquisaGeral) and shows their calls in its grid. Every
 ''' search is kept as the last search (UtilPesquisaDeLigacao). Its public methods report any
 ''' exception in a warning box instead of passing it on.
 ''' </summary>
 Public Class ControladorDeTelaDePesquisaDeLigacao
 
-    Private _Tela As UserControl1
+    Private _Tela As ctlPesquisaGeral
     Private _Servico As New ServicoDePesquisaDeLigacao
 
-    Public Sub New(ByVal Tela As UserControl1)
+    Public Sub New(ByVal Tela As ctlPesquisaGeral)
         _Tela = Tela
     End Sub
 

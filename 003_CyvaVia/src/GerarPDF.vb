@@ -171,8 +171,7 @@ Public Class GerarPDF
         Tabela = New PdfPTable(Tam)
 
         Coluna = CriaCelulas("Relatório Geral de Gravações", 0, 0, 0, 0, _Fonte_Negrito, False)
-        ' 2 is right alignment in iText, and it overrides the left alignment set by CriaCelulas.
-        Coluna.HorizontalAlignment = 2
+        Coluna.HorizontalAlignment = Element.ALIGN_RIGHT
         Tabela.AddCell(Coluna)
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CrieCelulaEmBranco())
@@ -193,8 +192,7 @@ Public Class GerarPDF
         Tabela = New PdfPTable(Tam)
 
         Coluna = CriaCelulas(Texto, 0, 0, 0, _EspessuraBordaExterna, _Fonte_Negrito, False)
-        ' 0 is left alignment.
-        Coluna.HorizontalAlignment = 0
+        Coluna.HorizontalAlignment = Element.ALIGN_LEFT
         Tabela.AddCell(Coluna)
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CrieCelulaEmBranco())
@@ -269,7 +267,7 @@ Public Class GerarPDF
     ''' </summary>
     Private Function CriaCelulas(ByVal Descricao As String, _
                                  ByVal BordaEsquerda As Single, _
-                                 ByVal BordaDiretira As Single, _
+                                 ByVal BordaDireita As Single, _
                                  ByVal BordaTopo As Single, _
                                  ByVal BordaAbaixo As Single, _
                                  ByVal Fonte As iTextSharp.text.Font, _
@@ -279,7 +277,7 @@ Public Class GerarPDF
 
         Coluna = New PdfPCell(New Phrase(Descricao, Fonte))
         Coluna.BorderWidthBottom = 0
-        Coluna.BorderWidthRight = BordaDiretira
+        Coluna.BorderWidthRight = BordaDireita
         Coluna.BorderWidthLeft = BordaEsquerda
         Coluna.BorderWidthTop = BordaTopo
         Coluna.BorderWidthBottom = BordaAbaixo
@@ -372,9 +370,9 @@ Public Class GerarPDF
     ''' <summary>
     ''' Any other value gives an empty cell.
     ''' </summary>
-    Private Function ObtenhaDescricaoTipoLigacao(ByVal En As TipoDeLigacao) As String
+    Private Function ObtenhaDescricaoTipoLigacao(ByVal Tipo As TipoDeLigacao) As String
 
-        Select Case En
+        Select Case Tipo
 
             Case TipoDeLigacao.ChamadaEfetuada
 
@@ -468,7 +466,7 @@ Public Class GerarPDF
         Tabela.AddCell(CriaCelulas(_Relatorio.PercentualChamadasPerdidasTotal, 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CriaCelulas("Sem Identificação:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(_Relatorio.PercentualChamadasSemIdentificaoTotal, 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(_Relatorio.PercentualChamadasSemIdentificacaoTotal, 0, 0, 0, 0, _Fonte_Normal, False))
 
         PuleUmaLinha(Tabela)
         PuleUmaLinha(Tabela)
@@ -497,7 +495,7 @@ Public Class GerarPDF
         Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesEfetuadas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())
         Tabela.AddCell(CriaCelulas("Recebidas:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
-        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempototalLigacoesRecebidas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
+        Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesRecebidas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CriaCelulas("Não Atendidas:  ", 0, 0, 0, 0, _Fonte_Negrito, False))
         Tabela.AddCell(CriaCelulas(ObtenhaDuracaoFormatada(_Relatorio.TempoTotalLigacoesNaoAtendidas.TotalSeconds), 0, 0, 0, 0, _Fonte_Normal, False))
         Tabela.AddCell(CrieCelulaEmBranco())

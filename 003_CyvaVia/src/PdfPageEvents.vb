@@ -13,8 +13,8 @@ Public Class PdfPageEvents
 
     Private GeraPDF As GerarPDF
 
-    Sub New(ByVal _InstanciaGerarPDF As GerarPDF)
-        GeraPDF = _InstanciaGerarPDF
+    Sub New(ByVal InstanciaGerarPDF As GerarPDF)
+        GeraPDF = InstanciaGerarPDF
     End Sub
 
     Public Sub OnChapter(ByVal writer As PdfWriter, ByVal document As Document, ByVal paragraphPosition As Single, ByVal title As Paragraph) Implements IPdfPageEvent.OnChapter

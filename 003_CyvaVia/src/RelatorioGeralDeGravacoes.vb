@@ -29,7 +29,7 @@ Public Class RelatorioGeralDeGravacoes
         PercentualChamadasFeitasFormatadoTotal = FormatePercentual(QtdeTotalEfetuadas)
         PercentualChamadasRecebidasFormatadoTotal = FormatePercentual(QtdeTotalRecebidas)
         PercentualChamadasPerdidasTotal = FormatePercentual(QtdeTotalNaoAtendida)
-        PercentualChamadasSemIdentificaoTotal = FormatePercentual(QtdeTotalSemIdentificacao)
+        PercentualChamadasSemIdentificacaoTotal = FormatePercentual(QtdeTotalSemIdentificacao)
     End Sub
 
     Public ReadOnly Property Canal As Integer
@@ -50,7 +50,7 @@ Public Class RelatorioGeralDeGravacoes
     Public ReadOnly Property PercentualChamadasFeitasFormatadoTotal As String
     Public ReadOnly Property PercentualChamadasRecebidasFormatadoTotal As String
     Public ReadOnly Property PercentualChamadasPerdidasTotal As String
-    Public ReadOnly Property PercentualChamadasSemIdentificaoTotal As String
+    Public ReadOnly Property PercentualChamadasSemIdentificacaoTotal As String
 
     Private Function SomeTempo(ByVal Lista As List(Of Ligacao)) As TimeSpan
         Return TimeSpan.FromSeconds(Lista.Sum(Function(l) CLng(l.LigacaoDuracao)))

@@ -8,7 +8,7 @@ Public Class UtilGrid
     Private Shared _Grid As DataGrid
 
     ''' <summary>Takes the control's grid and gives it its eight columns.</summary>
-    Public Shared Sub InicieGrid(ByVal Tela As UserControl1)
+    Public Shared Sub InicieGrid(ByVal Tela As ctlPesquisaGeral)
         _Grid = Tela.gridLigacoes
         _Grid.SelectionMode = DataGridSelectionMode.Extended
         _Grid.Columns.Clear()

@@ -2,7 +2,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 
-Partial Public Class UserControl1
+Partial Public Class ctlPesquisaGeral
 
 
     Dim _Controlador As ControladorDeTelaDePesquisaDeLigacao
@@ -12,7 +12,7 @@ Partial Public Class UserControl1
     ''' </summary>
     Private Sub UserControl_Initialized(sender As Object, e As System.EventArgs) Handles Me.Initialized
 
-        MostreDaInicioFimPesquisaAvancada()
+        MostreDataInicioFimPesquisaAvancada()
         UtilGrid.InicieGrid(Me)
     End Sub
 
@@ -20,7 +20,7 @@ Partial Public Class UserControl1
     ''' <summary>
     ''' Definir os valores inicial do datapicker de pesquisa avançada de acordo com o dia atual do sistema
     ''' </summary>
-    Public Sub MostreDaInicioFimPesquisaAvancada()
+    Public Sub MostreDataInicioFimPesquisaAvancada()
 
         ' Both ends of the range start on the current day. The string goes back through the
         ' setters below, which read it as dd/MM/yyyy.
@@ -122,8 +122,6 @@ Partial Public Class UserControl1
             ' 0 stands for "no contact". cboContato_DropDownClosed relies on this with its "> 0"
             ' test.
             If cboContato.SelectedItem Is Nothing Then Return 0
-            Dim teste As New Lansaro_Componentes.ObjetosDeNegocio.Contato
-
             Dim cod = TryCast(cboContato.SelectedItem, Lansaro_Componentes.ObjetosDeNegocio.Contato).CodigoDoContato
 
             If cod Is Nothing Then Return 0
@@ -164,12 +162,12 @@ Partial Public Class UserControl1
             ' Without this check they would play whichever row is selected.
             If Not ehClickNaGrid(e) Then Return
 
-            Dim mig As Lansaro_Componentes.ObjetosDeNegocio.Ligacao = UtilGrid.ObtenhaLigacaoDaGrid
+            Dim Ligacao As Lansaro_Componentes.ObjetosDeNegocio.Ligacao = UtilGrid.ObtenhaLigacaoDaGrid
 
 
-            If Not mig Is Nothing Then
+            If Not Ligacao Is Nothing Then
 
-                UtilPlayer.ToqueLigacao(mig, False)
+                UtilPlayer.ToqueLigacao(Ligacao, False)
 
 
             End If
@@ -247,8 +245,8 @@ Partial Public Class UserControl1
     End Sub
     Private Sub MostreTelaDeObservacao()
 
-        Dim mig As Lansaro_Componentes.ObjetosDeNegocio.Ligacao = UtilGrid.ObtenhaLigacaoDaGrid
-        UtilAbreTela.MostreTelaCadastroObs(mig)
+        Dim Ligacao As Lansaro_Componentes.ObjetosDeNegocio.Ligacao = UtilGrid.ObtenhaLigacaoDaGrid
+        UtilAbreTela.MostreTelaCadastroObs(Ligacao)
     End Sub
     Private Sub CarregueComboUsuario()
         UtilUsuarioCanal.CarregueComboUsuarioCanal(cboUsuario, cboUsuario.Text, False, False)
@@ -274,13 +272,13 @@ Partial Public Class UserControl1
     End Sub
     Private Sub CarregueComboContato()
 
-        Dim MinhaLista As List(Of Lansaro_Componentes.ObjetosDeNegocio.Contato)
+        Dim ListaDeContatos As List(Of Lansaro_Componentes.ObjetosDeNegocio.Contato)
 
         ' The list is filtered by the text currently typed in the combo box. DisplayMemberPath and
         ' SelectedValuePath are set again on every load.
-        MinhaLista = ObtenhaControlador.ObtenhaListaDeContatos(cboContato.Text)
+        ListaDeContatos = ObtenhaControlador.ObtenhaListaDeContatos(cboContato.Text)
 
-        Me.cboContato.ItemsSource = MinhaLista
+        Me.cboContato.ItemsSource = ListaDeContatos
         Me.cboContato.DisplayMemberPath = "NomeDoContato"
         Me.cboContato.SelectedValuePath = "CodigoDoContato"
 
@@ -648,7 +646,7 @@ Partial Public Class UserControl1
     ''' <summary>
     ''' Executa a pesquisa de ligações ao pressionar Enter
     ''' </summary>
-    Private Sub UserControl1_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles MyBase.KeyDown
+    Private Sub ctlPesquisaGeral_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles MyBase.KeyDown
 
 
         ' KeyDown bubbles up from the child controls, so Enter in any field that does not handle

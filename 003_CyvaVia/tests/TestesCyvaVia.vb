@@ -168,7 +168,7 @@ Public Class TestesCyvaVia
         Assert.Equal({5, 2, 1, 1, 0}, {Todos.QtdeTotalGravacoes, Todos.QtdeTotalEfetuadas, Todos.QtdeTotalRecebidas, Todos.QtdeTotalNaoAtendida, Todos.QtdeTotalSemIdentificacao})
         Assert.Equal(TimeSpan.FromSeconds(90100), Todos.TempoTotalLigacoes)
         Assert.Equal(TimeSpan.FromSeconds(90), Todos.TempoTotalLigacoesEfetuadas)
-        Assert.Equal(TimeSpan.FromSeconds(90000), Todos.TempototalLigacoesRecebidas)
+        Assert.Equal(TimeSpan.FromSeconds(90000), Todos.TempoTotalLigacoesRecebidas)
         Assert.Equal(TimeSpan.Zero, Todos.TempoTotalLigacoesSemIdent)
         Assert.Equal((40.0).ToString("0.00") & "%", Todos.PercentualChamadasFeitasFormatadoTotal)
         Assert.Equal((20.0).ToString("0.00") & "%", Todos.PercentualChamadasPerdidasTotal)

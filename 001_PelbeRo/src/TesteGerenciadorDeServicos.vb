@@ -1,7 +1,7 @@
 Public Class TesteGerenciadorDeServicos
     Sub TesteGerenciador()
-        Dim g As New GerenteGeral
-        g.InicieGerenteGeralDeGravacao()
+        Dim Gerente As New GerenteGeral
+        Gerente.InicieGerenteGeralDeGravacao()
         ' Keeps the process alive so the managers' timers keep firing without the service host. It
         ' never returns.
         While 1 = 1
